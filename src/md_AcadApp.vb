@@ -1,0 +1,10 @@
+Option Explicit On
+Imports Microsoft.Win32
+
+Module md_AcadApp
+    Private Declare Function GetVolumeInformation Lib "kernel32" Alias "GetVolumeInformationA" (ByVal lpRootPathName As String, ByVal lpVolumeNameBuffer As String, ByVal nVolumeNameSize As Integer, ByRef lpVolumeSerialNumber As Integer, ByRef lpMaximumComponentLength As Integer, ByRef lpFileSystemFlags As Integer, ByVal lpFileSystemNameBuffer As String, ByVal nFileSystemNameSize As Integer) As Integer
+    Sub ShowModalDialog(ByVal frm As System.Windows.Forms.Form)
+        Call frm.ShowDialog()
+    End Sub
+
+End Module
