@@ -35,7 +35,7 @@ Friend Class Connect2Server
             str0 = My.MySettings.Default.starter_licenses
             If str0 = "" Then Exit Sub
 
-            str0 = XProtocol.BrettCrypto.Decrypt(str0, "")
+            str0 = XProtocol.BrettCrypto.Decrypt(str0, "ENCRYPTION_KEY_PLACEHOLDER")
 
             Dim strArr() As String = str0.Split({vbCrLf}, StringSplitOptions.None)
             Dim today As Date = Now

@@ -58,6 +58,7 @@ Friend Class Connect2ServerMessenger
                 ' CInt throws on a non-numeric port, which leads to Disconnect.
                 Dim ar As IAsyncResult = client.BeginConnect(Connect2Server.ServerAddress, CInt(mPortNumber), AddressOf callback_Connect, Nothing)
             Catch ex As Exception
+                mNoServer = True
                 Disconnect()
             End Try
         End If
@@ -69,6 +70,7 @@ Friend Class Connect2ServerMessenger
         If client Is Nothing Then Return
 
         If client.Connected Then
+            mNoServer = False
             Try
                 Dim stream As NetworkStream = client.GetStream()
                 ' The buffer travels as the async state so callback_Read can reach the bytes read.
@@ -87,6 +89,7 @@ Friend Class Connect2ServerMessenger
                 Disconnect()
             End Try
         Else
+            mNoServer = True
             Disconnect()
         End If
     End Sub
@@ -239,6 +242,11 @@ Friend Class Connect2ServerMessenger
             mPendingMessages.Add(TextMsg)
         End If
 
+    End Sub
+
+    Protected Overrides Sub Finalize()
+        RaiseEvent Finalized()
+        MyBase.Finalize()
     End Sub
 
     Public Function NoServer() As Boolean
