@@ -69,6 +69,12 @@ Friend Class Connect2ServerMessenger
         ' Disconnect sets client to Nothing, so a callback arriving after it stops here.
         If client Is Nothing Then Return
 
+        ' EndConnect completes the attempt; a failed one leaves client.Connected False.
+        Try
+            If ar IsNot Nothing Then client.EndConnect(ar)
+        Catch ex As Exception
+        End Try
+
         If client.Connected Then
             mNoServer = False
             Try
@@ -76,13 +82,14 @@ Friend Class Connect2ServerMessenger
                 ' The buffer travels as the async state so callback_Read can reach the bytes read.
                 Dim buffer(client.ReceiveBufferSize - 1) As Byte
                 Dim ar_Read As IAsyncResult = stream.BeginRead(buffer, 0, buffer.Length, AddressOf callback_Read, buffer)
-                If mPendingMessages.Count > 0 Then
-                    For Each msg In mPendingMessages
-                        Send(msg)
-                        Exit For
-                    Next
-                    mPendingMessages.Clear()
-                End If
+                SyncLock mPendingMessages
+                    If mPendingMessages.Count > 0 Then
+                        For Each msg In mPendingMessages
+                            Send(msg)
+                        Next
+                        mPendingMessages.Clear()
+                    End If
+                End SyncLock
             Catch ex As ObjectDisposedException
                 Disconnect()
             Catch ex As Exception
@@ -227,20 +234,25 @@ Friend Class Connect2ServerMessenger
     ''' </summary>
     Sub Send(ByVal TextMsg As String, Optional encKey As KeyValuePair(Of Integer, String) = Nothing)
 
-        If Connected Then
-            Dim stream As NetworkStream = client.GetStream()
-            Dim msg As XMessage = XMessage.Encrypt(TextMsg, encKey)
-            Dim buffer() As Byte = msg.ToByteArray()
+        SyncLock mPendingMessages
+            If Connected Then
+                Dim stream As NetworkStream = client.GetStream()
+                Dim msg As XMessage = XMessage.Encrypt(TextMsg, encKey)
+                Dim buffer() As Byte = msg.ToByteArray()
 
-            Try
-                stream.BeginWrite(buffer, 0, buffer.Length, Nothing, Nothing)
-            Catch e As IOException
-            Catch ex As ObjectDisposedException
-            Catch ex As Exception
-            End Try
-        Else
-            mPendingMessages.Add(TextMsg)
-        End If
+                Try
+                    stream.Write(buffer, 0, buffer.Length)
+                Catch e As IOException
+                    Disconnect()
+                Catch ex As ObjectDisposedException
+                    Disconnect()
+                Catch ex As Exception
+                    Disconnect()
+                End Try
+            Else
+                mPendingMessages.Add(TextMsg)
+            End If
+        End SyncLock
 
     End Sub
 

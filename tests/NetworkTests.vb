@@ -50,6 +50,23 @@ Public Class NetworkTests
     End Sub
 
     <Fact>
+    Public Sub RequestsQueuedWhileTheServerIsDownAreAllSent()
+        Dim first As License = NetworkApp("NETA", "56750")
+        Dim second As License = License.NewLicense(NewApp("NETB"), Password)
+        second.ActivationKey = "Network License"
+        Connect2Server.Check(first)
+        Connect2Server.Check(second)
+        Assert.True(WaitFor(Function() Connect2Server.mMessenger.NoServer, 5))
+        Dim server As TcpListener = LicenseServer.Listen(56750)
+        Try
+            Connect2Server.Check(first)
+            Assert.True(WaitFor(Function() second.NetworkStatus = License.ServerStatus.NoLicense, 5))
+        Finally
+            server.Stop()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub NoServerListening()
         Dim lic As License = NetworkApp("NOSRV", "56749")
         Assert.Equal("True", lic.Licensed())
