@@ -56,7 +56,7 @@ Public Class NetworkTests
         second.ActivationKey = "Network License"
         Connect2Server.Check(first)
         Connect2Server.Check(second)
-        Assert.True(WaitFor(Function() Connect2Server.mMessenger.NoServer, 5))
+        Assert.True(WaitFor(Function() Connect2Server.mMessenger.TcpClient Is Nothing, 5))
         Dim server As TcpListener = LicenseServer.Listen(56750)
         Try
             Connect2Server.Check(first)
