@@ -52,8 +52,7 @@ Public Class NetworkTests
     <Fact>
     Public Sub RequestsQueuedWhileTheServerIsDownAreAllSent()
         Dim first As License = NetworkApp("NETA", "56750")
-        Dim second As License = License.NewLicense(NewApp("NETB"), Password)
-        second.ActivationKey = "Network License"
+        Dim second As License = NetworkApp("NETB", "56750")
         Connect2Server.Check(first)
         Connect2Server.Check(second)
         Assert.True(WaitFor(Function() Connect2Server.mMessenger.TcpClient Is Nothing, 5))
