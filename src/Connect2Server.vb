@@ -208,9 +208,9 @@ Friend Class Connect2Server
     Private Shared mExitReplyKey As KeyValuePair(Of Integer, String)
     Private Shared IsSwitchingPort As Boolean = False
 
-    Private Shared b As Date
+    Private Shared lastSearchTime As Date
     Public Shared Sub SearchingForPort()
-        If (Now - b).TotalSeconds < const_waitingforConnect Then
+        If (Now - lastSearchTime).TotalSeconds < const_waitingforConnect Then
             Exit Sub
         End If
 
@@ -234,7 +234,7 @@ Friend Class Connect2Server
             End With
         Next
 
-        b = Now
+        lastSearchTime = Now
         mSearchersForPort = New List(Of Connect2ServerMessenger)
         For n As Integer = 1 To 50 '567 01 - 567 50
             port = "567" + n.ToString("0#")
@@ -284,8 +284,8 @@ Friend Class Connect2Server
     Private Shared Sub SearchingForPort_Clear()
         If mSearchersForPort Is Nothing Then Exit Sub
 
-        For Each analyser As Connect2ServerMessenger In mSearchersForPort
-            If analyser IsNot mFoundMessenger Then analyser.Disconnect()
+        For Each searcher As Connect2ServerMessenger In mSearchersForPort
+            If searcher IsNot mFoundMessenger Then searcher.Disconnect()
         Next
 
         mSearchersForPort.Clear()
