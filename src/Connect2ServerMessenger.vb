@@ -56,7 +56,7 @@ Friend Class Connect2ServerMessenger
             Try
                 mPortNumber = customPort
                 ' CInt throws on a non-numeric port, which leads to Disconnect.
-                Dim ar As IAsyncResult = client.BeginConnect(Connect2Server.ServerAddress, CInt(mPortNumber), AddressOf callback_Connect, Nothing)
+                client.BeginConnect(Connect2Server.ServerAddress, CInt(mPortNumber), AddressOf callback_Connect, Nothing)
             Catch ex As Exception
                 mNoServer = True
                 Disconnect()
@@ -81,7 +81,7 @@ Friend Class Connect2ServerMessenger
                 Dim stream As NetworkStream = client.GetStream()
                 ' The buffer travels as the async state so callback_Read can reach the bytes read.
                 Dim buffer(client.ReceiveBufferSize - 1) As Byte
-                Dim ar_Read As IAsyncResult = stream.BeginRead(buffer, 0, buffer.Length, AddressOf callback_Read, buffer)
+                stream.BeginRead(buffer, 0, buffer.Length, AddressOf callback_Read, buffer)
                 SyncLock mPendingMessages
                     If mPendingMessages.Count > 0 Then
                         For Each msg In mPendingMessages
@@ -130,7 +130,6 @@ Friend Class Connect2ServerMessenger
 
                 'Parse group of available messages
                 Dim msg As XMessage
-                Dim ex As Exception
                 While True
 
                     Dim returnBuffer As New List(Of Byte)
@@ -145,7 +144,6 @@ Friend Class Connect2ServerMessenger
                                 msg = XMessage.FromByteArray(returnBuffer.ToArray())
                             End If
                         Catch ex1 As Exception
-                            ex = ex1
                             ' A message that fails to parse is dropped, and parsing continues with
                             ' the bytes after it.
                             received.Clear()
