@@ -147,7 +147,7 @@ Friend Class Connect2ServerMessenger
                             ' A message that fails to parse is dropped, and parsing continues with
                             ' the bytes after it.
                             received.Clear()
-                            GoTo 1
+                            GoTo NextMessage
                         End Try
 
                         'Clear the Buffer now that we have the XMessage Object
@@ -177,7 +177,7 @@ Friend Class Connect2ServerMessenger
                             Case Else
                                 Exit Select
                         End Select
-1:
+NextMessage:
                         If remainingBuffer Is Nothing OrElse remainingBuffer.Count = 0 Then
                             Exit While
                         End If
