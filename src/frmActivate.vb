@@ -223,7 +223,6 @@ Friend Class frmActivate
             mLicense.ActivationKey = mLicense_key
 
             ''' This will send license request to the server
-            Dim lDelay As Integer = 0
 
             lStatus = mLicense.Licensed(True, False, True)
             If lStatus = License.const_Licensed() Then

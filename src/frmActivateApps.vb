@@ -1,7 +1,6 @@
 Friend Class frmActivateApps
 
     Private Sub frmActivateApps_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Dim iCount As Integer = 0
         For Each oLic As License In License.mCollection
             Dim Opt As LicenseOptions = oLic.mOptions
             Dim lvItem As ListViewItem = lvApps.Items.Add(Opt.ProductName)
