@@ -216,7 +216,7 @@ Friend Class Connect2Server
 
         Dim msg As String = "6545666y54434se354gser54ge454"
         Dim port As String
-        Dim one As Connect2ServerMessenger
+        Dim searcher As Connect2ServerMessenger
 
         SearchingForPort_Clear()
 
@@ -239,10 +239,10 @@ Friend Class Connect2Server
         For n As Integer = 1 To 50 '567 01 - 567 50
             port = "567" + n.ToString("0#")
             If port <> PortNumber Then
-                one = New Connect2ServerMessenger
-                one.Connect(port)
-                mSearchersForPort.Add(one)
-                one.Send(msg, Nothing)
+                searcher = New Connect2ServerMessenger
+                searcher.Connect(port)
+                mSearchersForPort.Add(searcher)
+                searcher.Send(msg, Nothing)
             End If
         Next
 
