@@ -160,7 +160,7 @@ Friend Class Connect2Server
         ServerAddress = My.MySettings.Default.ServerAddress
         PortNumber = My.MySettings.Default.PortNumber
         If ServerAddress = "" Then ServerAddress = ""
-        If PortNumber = "" OrElse PortNumber = "0" OrElse PortNumber Like "567*" = False Then PortNumber = ("567" + CStr(50))
+        If PortNumber = "" OrElse PortNumber = "0" OrElse PortNumber Like "567*" = False Then PortNumber = "56750"
 
 
         starter_licenses_load()
